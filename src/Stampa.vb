@@ -132,7 +132,12 @@ SelPrinter:
       End With
 10:
 
-      PD1.DefaultPageSettings.PrinterSettings.PrinterName = NomeStampante
+      Try
+        PD1.DefaultPageSettings.PrinterSettings.PrinterName = NomeStampante
+      Catch ex As NullReferenceException
+        ' Mono throws for a printer that is not installed, after taking the name; Windows takes it
+        ' and leaves IsValid False, which the test below handles.
+      End Try
 
       ' An invalid name sends the user back to the dialog; this repeats until a valid printer is
       ' chosen or Cancel is pressed.

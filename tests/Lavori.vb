@@ -1,0 +1,114 @@
+''' <summary>One test for each job of JOBS.md, numbered as there.</summary>
+Public Class Lavori
+  ' A box of box-drawing bytes under one row of text.
+  ReadOnly Riquadro As Byte() = Contenuto("Testo", 13, 10, 218, 196, 196, 191, 13, 10, 192, 196, 196, 217, 13, 10, 26)
+
+  <Fact>
+  Sub L01_StampaUnFile()
+    Dim righe As New List(Of Object), attesa As String = ""
+    For n As Integer = 1 To 80
+      righe.AddRange({"R" & n, 13, 10})
+      attesa &= "R" & n
+    Next
+    righe.AddRange({12, "Fi", 26, "ne", 13, 10, 26})
+    Dim esito As Esito = Stampa(Contenuto(righe.ToArray))
+    ' 80 rows fill the first page and go on to the second; the form feed starts a third.
+    Assert.Equal({"A4", "A4", "A4"}, esito.Pagine)
+    Assert.Equal(attesa & "Fine", esito.Testo)
+  End Sub
+
+  <Fact>
+  Sub L02_StampanteRicordata()
+    SaveSetting("RendaliaPrn", "Configurazione", "Nome Stampante", "Stampante")
+    Assert.NotNull(Attendi(Avvia(Riquadro, ConFile)).PostScript)
+
+    SaveSetting("RendaliaPrn", "Configurazione", "Nome Stampante", "")
+    Dim annullato As Esito = Attendi(Avvia(Riquadro, ConFile), "Cancel")
+    Assert.Equal(1, annullato.Premuti)
+    Assert.Null(annullato.PostScript)
+
+    Dim scelto As Esito = Attendi(Avvia(Riquadro, ConFile), "OK")
+    Assert.Equal(1, scelto.Premuti)
+    Assert.NotNull(scelto.PostScript)
+    Assert.Equal("Stampante", GetSetting("RendaliaPrn", "Configurazione", "Nome Stampante"))
+  End Sub
+
+  <Fact>
+  Sub L03_ForzaLaScelta()
+    SaveSetting("RendaliaPrn", "Configurazione", "Nome Stampante", "Altra")
+    Dim esito As Esito = Attendi(Avvia(Riquadro, "-c", Stampante, ConFile), "OK")
+    Assert.Equal(1, esito.Premuti)
+    Assert.NotNull(esito.PostScript)
+    Assert.Equal("Stampante", GetSetting("RendaliaPrn", "Configurazione", "Nome Stampante"))
+  End Sub
+
+  <Fact>
+  Sub L04_StampanteNonValida()
+    Dim esito As Esito = Attendi(Avvia(Riquadro, "-p:'NoSuchPrinter'", ConFile), "Cancel")
+    Assert.Equal({"La stampante selezionata non e' valida." & vbLf & "Selezionarne un altra."}, esito.Messaggi)
+    Assert.Equal(1, esito.Premuti)
+    Assert.Null(esito.PostScript)
+  End Sub
+
+  <Fact>
+  Sub L05_Anteprima()
+    Dim esito As Esito = Attendi(Avvia(Riquadro, Stampante, ConFile, "-a"), "Close")
+    Assert.Equal(1, esito.Premuti)
+    Assert.Null(esito.PostScript)
+    Assert.True(File.Exists(Spool))
+  End Sub
+
+  <Fact>
+  Sub L06_EliminaIlFile()
+    Assert.NotNull(Stampa(Riquadro, "-d").PostScript)
+    Assert.False(File.Exists(Spool))
+
+    Assert.Equal(1, Attendi(Avvia(Riquadro, Stampante, ConFile, "-a", "-d"), "Close").Premuti)
+    Assert.False(File.Exists(Spool))
+  End Sub
+
+  <Fact>
+  Sub L07_Margini()
+    ' One inch is 72 points; the box's first line starts half a cell inside the margin, on the
+    ' second row (11.2 points a row).
+    Dim linea As Single() = Stampa(Riquadro, "-m:'100'").PrimaLinea
+    Assert.InRange(linea(0), 72, 76)
+    Assert.InRange(linea(1), 72 + 11, 72 + 22)
+  End Sub
+
+  <Fact>
+  Sub L08_SceltaDellaCarta()
+    ' 132 columns at 10 cpi are 13.2 in wide.
+    Assert.Equal({"297x210mm"}, Stampa(Contenuto(New String("x"c, 132), 13, 10, 26)).Pagine)
+  End Sub
+
+  <Fact>
+  Sub L09_ForzaA3()
+    ' Mono names no printer paper A3 (HOST.md), so -s ends in the program's own message.
+    Dim esito As Esito = Stampa(Riquadro, "-s")
+    Assert.StartsWith("Questa Stampante non supporta il formato A3", esito.Messaggi.Single)
+    Assert.Null(esito.PostScript)
+  End Sub
+
+  <Fact>
+  Sub L10_CaratteriDiControllo()
+    Dim esito As Esito = Stampa(Contenuto("a", 27, 71, "G", 27, 72, 27, 52, "I", 27, 53, 27, 101, 3, "R", 27, 101, 4,
+                                          27, 77, "M", 130, 138, 133, 149, 151, 141, 135, 248, 13, 10, 218, 196, 191, 13, 10, 26))
+    Assert.Equal("aGIRMéèàòùìç°", esito.Testo)
+    Assert.Equal("10 DejaVuSans 0", esito.Aspetto("a"c))
+    Assert.Equal("10 DejaVuSans-Bold 0", esito.Aspetto("G"c))
+    Assert.Equal("10 DejaVuSans-Oblique 0", esito.Aspetto("I"c))
+    Assert.Equal("10 DejaVuSans 1 0 0", esito.Aspetto("R"c))
+    ' 12 cpi takes a smaller font.
+    Assert.Equal("9.333008 DejaVuSans 0", esito.Aspetto("M"c))
+    Assert.NotEqual(0, esito.PrimaLinea(0))
+  End Sub
+
+  <Fact>
+  Sub L11_Sintassi()
+    Dim esito As Esito = Attendi(Avvia(Nothing, Stampante))
+    Assert.StartsWith("Inserire il percorso del file da stampare" & vbLf & vbLf & "Sintassi :", esito.Messaggi.Single)
+    Assert.Contains("-m:'00' Imposta la dimensione dei margini (default: 38)", esito.Messaggi.Single)
+    Assert.Null(esito.PostScript)
+  End Sub
+End Class
