@@ -53,28 +53,29 @@ Module Stampa
               ' quote.
               NomeStampante = Mid(CommandLine(lp), CommandLine(lp).IndexOf("'") + 2, Len(CommandLine(lp)) - 1 - CommandLine(lp).IndexOf("'"))
             Else
-              ' Exceptions thrown without a message make the Catch show only the syntax text.
-              Throw New System.ApplicationException
+              ' An empty message makes the Catch show only the syntax text (without one the exception
+              ' has a default message).
+              Throw New System.ApplicationException("")
             End If
             ' Arguments arrive split at spaces, so the name is rebuilt piece by piece, with single
             ' spaces, until a piece ends in the closing quote.
             Do Until Right(CommandLine(lp), 1) = "'"
               lp += 1
               NomeStampante &= " " & CommandLine(lp)
-              If lp > CommandLine.Length Then Throw New System.ApplicationException
+              If lp > CommandLine.Length Then Throw New System.ApplicationException("")
             Loop
             NomeStampante = Left(NomeStampante, NomeStampante.Length - 1)
           Case "-f"
             If CommandLine(lp).IndexOf("'") > 0 Then
               FileName = Mid(CommandLine(lp), CommandLine(lp).IndexOf("'") + 2, Len(CommandLine(lp)) - 1 - CommandLine(lp).IndexOf("'"))
             Else
-              Throw New System.ApplicationException
+              Throw New System.ApplicationException("")
             End If
 
             Do Until Right(CommandLine(lp), 1) = "'"
               lp += 1
               FileName &= " " & CommandLine(lp)
-              If lp > CommandLine.Length Then Throw New System.ApplicationException
+              If lp > CommandLine.Length Then Throw New System.ApplicationException("")
             Loop
             FileName = Left(FileName, FileName.Length - 1)
           Case "-c"
@@ -93,17 +94,17 @@ Module Stampa
               ' an inch.
               lpm = Mid(CommandLine(lp), CommandLine(lp).IndexOf("'") + 2, Len(CommandLine(lp)) - 1 - CommandLine(lp).IndexOf("'") - 1)
             Else
-              Throw New System.ApplicationException
+              Throw New System.ApplicationException("")
             End If
             If IsNumeric(lpm) Then
               Margins = lpm
             Else
-              Throw New System.ApplicationException
+              Throw New System.ApplicationException("")
             End If
           Case "-"
             ' Non fa niente : è un opzione non riconosciuta.
           Case Else
-            Throw New System.ApplicationException
+            Throw New System.ApplicationException("")
         End Select
       Next
 

@@ -93,7 +93,7 @@ Public Class Lavori
   <Fact>
   Sub L10_CaratteriDiControllo()
     Dim esito As Esito = Stampa(Contenuto("a", 27, 71, "G", 27, 72, 27, 52, "I", 27, 53, 27, 101, 3, "R", 27, 101, 4,
-                                          27, 77, "M", 130, 138, 133, 149, 151, 141, 135, 248, 13, 10, 218, 196, 191, 13, 10, 26))
+                                          27, 67, 66, 27, 77, "M", 130, 138, 133, 149, 151, 141, 135, 248, 13, 10, 218, 196, 191, 13, 10, 26))
     Assert.Equal("aGIRMéèàòùìç°", esito.Testo)
     Assert.Equal("10 DejaVuSans 0", esito.Aspetto("a"c))
     Assert.Equal("10 DejaVuSans-Bold 0", esito.Aspetto("G"c))
