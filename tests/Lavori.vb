@@ -101,7 +101,7 @@ Public Class Lavori
     Assert.Equal("10 DejaVuSans 1 0 0", esito.Aspetto("R"c))
     ' 12 cpi takes a smaller font.
     Assert.Equal("9.333008 DejaVuSans 0", esito.Aspetto("M"c))
-    Assert.NotEqual(0, esito.PrimaLinea(0))
+    Assert.Matches("m [\d.]+ [\d.]+ l S", esito.PostScript)
   End Sub
 
   <Fact>

@@ -36,8 +36,11 @@ Module Programma
       If Now > limite Then p.Kill() : Throw New TimeoutException("The program did not end.")
       Dim finestra As String = X("search --onlyvisible --name ^Stampa2002MOD$")
       If finestra <> "" Then
+        ' Lets the box take the focus, then the copy land, before the clipboard is read.
+        Threading.Thread.Sleep(300)
         X("windowfocus " & finestra.Split(vbLf)(0))
         X("key ctrl+c")
+        Threading.Thread.Sleep(300)
         esito.Messaggi.Add(Regex.Split(Comando("xclip", "-o -selection clipboard").Replace(vbCr, ""), "-{20,}\n")(2).Trim)
         X("key Return")
       ElseIf premuti < pulsanti.Length Then
