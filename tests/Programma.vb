@@ -30,7 +30,6 @@ Module Programma
   ''' </summary>
   Function Attendi(p As Process, ParamArray pulsanti() As String) As Esito
     Dim esito As New Esito
-    Dim premuti As Integer = 0
     Dim limite As Date = Now.AddSeconds(60)
     Do Until p.WaitForExit(300)
       If Now > limite Then p.Kill() : Throw New TimeoutException("The program did not end.")
@@ -43,16 +42,15 @@ Module Programma
         Threading.Thread.Sleep(300)
         esito.Messaggi.Add(Regex.Split(Comando("xclip", "-o -selection clipboard").Replace(vbCr, ""), "-{20,}\n")(2).Trim)
         X("key Return")
-      ElseIf premuti < pulsanti.Length Then
-        Dim pulsante As String = X("search --onlyvisible --name ^" & pulsanti(premuti) & "$")
+      ElseIf esito.Premuti < pulsanti.Length Then
+        Dim pulsante As String = X("search --onlyvisible --name ^" & pulsanti(esito.Premuti) & "$")
         If pulsante <> "" Then
           X("mousemove --window " & pulsante.Split(vbLf)(0) & " 5 5 click 1")
-          premuti += 1
+          esito.Premuti += 1
           Threading.Thread.Sleep(1000)
         End If
       End If
     Loop
-    esito.Premuti = premuti
     Do While Comando("lpstat", "-o") <> ""
       If Now > limite Then Throw New TimeoutException("The print queue did not empty.")
       Threading.Thread.Sleep(300)
