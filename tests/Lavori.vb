@@ -27,19 +27,21 @@ Public Class Lavori
     Assert.Equal(1, annullato.Premuti)
     Assert.Null(annullato.PostScript)
 
-    Dim scelto As Esito = Attendi(Avvia(Riquadro, ConFile), "OK")
-    Assert.Equal(1, scelto.Premuti)
-    Assert.NotNull(scelto.PostScript)
+    SceltaConOK(ConFile)
+  End Sub
+
+  ''' <summary>OK in the print dialog prints on Stampante and saves it.</summary>
+  Sub SceltaConOK(ParamArray opzioni() As String)
+    Dim esito As Esito = Attendi(Avvia(Riquadro, opzioni), "OK")
+    Assert.Equal(1, esito.Premuti)
+    Assert.NotNull(esito.PostScript)
     Assert.Equal("Stampante", GetSetting("RendaliaPrn", "Configurazione", "Nome Stampante"))
   End Sub
 
   <Fact>
   Sub L03_ForzaLaScelta()
     SaveSetting("RendaliaPrn", "Configurazione", "Nome Stampante", "Altra")
-    Dim esito As Esito = Attendi(Avvia(Riquadro, "-c", Stampante, ConFile), "OK")
-    Assert.Equal(1, esito.Premuti)
-    Assert.NotNull(esito.PostScript)
-    Assert.Equal("Stampante", GetSetting("RendaliaPrn", "Configurazione", "Nome Stampante"))
+    SceltaConOK("-c", Stampante, ConFile)
   End Sub
 
   <Fact>
