@@ -170,7 +170,6 @@ SelPrinter:
             If Lunghezza = MyFile.Length - 1 Then Exit Do
             ' Altezza keeps the widest line seen, in inches; it drives the paper choice below.
             Altezza = IIf(LHeight > Altezza, LHeight, Altezza)
-            If Altezza > 13.6 Then MsgBox("")
             LHeight = 0
 
             Lunghezza = Lunghezza + 1
@@ -287,14 +286,15 @@ RifCarta:
         TipoCarta = Printing.PaperKind.A3
         PD1.DefaultPageSettings.Landscape = True
       Else
-        ' Int truncates, so any widest line under 9.0 in goes portrait: 80 columns at 10 cpi = 8.0
-        ' in, 132 at 15 cpi = 8.8 in. Landscape takes 9.0 to 13.6 in, e.g. 132 at 10 cpi = 13.2
-        ' in. Wider lines, or PS above 66, stop with a message unless -s is given.
-        If Int(Altezza) <= 8 And PS <= 66 Then
+        ' A widest line up to 8.0 in goes portrait, e.g. 80 columns at 10 cpi, since PrintPage
+        ' scales A4 portrait to 8 in. Landscape takes above 8.0 to 13.6 in, e.g. 132 at 15 cpi =
+        ' 8.8 in, 132 at 10 cpi = 13.2 in. Wider lines, or PS above 66, stop with a message unless
+        ' -s is given.
+        If Altezza <= 8 And PS <= 66 Then
 StampaA4_10_12:
           TipoCarta = Printing.PaperKind.A4
           PD1.DefaultPageSettings.Landscape = False
-        ElseIf Int(Altezza) >= 8 And Altezza <= 13.6 And PS <= 66 Then
+        ElseIf Int(Altezza) >= 8 And Altezza <= 13.6F And PS <= 66 Then
 StampaA4_15:    TipoCarta = Printing.PaperKind.A4
           PD1.DefaultPageSettings.Landscape = True
         Else
@@ -473,14 +473,14 @@ StampaA4_15:    TipoCarta = Printing.PaperKind.A4
           Case 12
             NewPage = True
 ' Also reached from CR LF and from a full page. A pending break starts a new page if at least two
-' bytes follow. A break or LF at the second-to-last byte finishes the job and resets the position
-' for a later print.
+' bytes follow. A break or LF at the second-to-last or last byte finishes the job and resets the
+' position for a later print.
 FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
               e.HasMorePages = True
               ' Steps past the break so the next page does not see it again.
               Lines_Index += 1
               Exit For
-            ElseIf Lines_Index = Lines.Length - 2 Then
+            ElseIf Lines_Index >= Lines.Length - 2 Then
               e.HasMorePages = False : LineeDaNonStampare = 0 : Lines_Index = 0
               Exit Sub
             End If
@@ -564,6 +564,7 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             If Grassetto = True Then StileFont = FontStyle.Bold
             If Corsivo = True Then StileFont = StileFont Or FontStyle.Italic
 
+            If fontFace IsNot Nothing Then fontFace.Dispose()
             fontFace = New Font("Verdana", dFontSize, StileFont)
 
             ' Nothing means no glyph: box-drawing bytes only open or close lines.
@@ -730,6 +731,8 @@ Test1:  If py + SpazioRighe >= (e.PageBounds.Height / 100 - Margins / 100) Then
       Next
 
       LineeDaNonStampare += 1
+      ' The file ran out: a later print, e.g. from the preview, starts again from the first byte.
+      If e.HasMorePages = False Then LineeDaNonStampare = 0 : Lines_Index = 0
 
       Exit Sub
     Catch ex As Exception
@@ -816,9 +819,13 @@ Test1:  If py + SpazioRighe >= (e.PageBounds.Height / 100 - Margins / 100) Then
         VettLV(0, n) = 0
         VettLV(1, n) = 0
         VettLV(2, n) = 0
-        Exit Sub
+        Exit For
       End If
     Next
+    ' The flag stays set while any vertical line is still open.
     InLineaVert = False
+    For n As Integer = 0 To UBound
+      If VettLV(0, n) <> 0 Then InLineaVert = True
+    Next
   End Sub
 End Module

@@ -9,6 +9,8 @@ Public Class Lavori
     For n As Integer = 1 To 80
       righe.AddRange({"R" & n, 13, 10})
       attesa &= "R" & n
+      ' 70 rows fill a page: the job ends when the file ends there.
+      If n = 70 Then Assert.Equal({"A4"}, Stampa(Contenuto(righe.ToArray)).Pagine)
     Next
     righe.AddRange({12, "Fi", 26, "ne", 13, 10, 26})
     Dim esito As Esito = Stampa(Contenuto(righe.ToArray))
@@ -80,14 +82,16 @@ Public Class Lavori
 
   <Fact>
   Sub L08_SceltaDellaCarta()
-    ' 132 columns at 10 cpi are 13.2 in wide.
+    ' 132 columns at 10 cpi are 13.2 in wide; at 15 cpi 8.8 in, still wider than A4 portrait.
     Assert.Equal({"297x210mm"}, Stampa(Contenuto(New String("x"c, 132), 13, 10, 26)).Pagine)
+    Assert.Equal({"297x210mm"}, Stampa(Contenuto(27, 103, New String("x"c, 132), 13, 10, 26)).Pagine)
   End Sub
 
   <Fact>
   Sub L09_ForzaA3()
     ' Mono names no printer paper A3 (HOST.md), so -s ends in the program's own message.
-    Dim esito As Esito = Stampa(Riquadro, "-s")
+    ' A3 takes rows wider than 13.6 in.
+    Dim esito As Esito = Stampa(Contenuto(New String("x"c, 140), 13, 10, "a", 13, 10, "b", 13, 10, 26), "-s")
     Assert.StartsWith("Questa Stampante non supporta il formato A3", esito.Messaggi.Single)
     Assert.Null(esito.PostScript)
   End Sub
@@ -95,8 +99,10 @@ Public Class Lavori
   <Fact>
   Sub L10_CaratteriDiControllo()
     Dim esito As Esito = Stampa(Contenuto("a", 27, 71, "G", 27, 72, 27, 52, "I", 27, 53, 27, 101, 3, "R", 27, 101, 4,
-                                          27, 67, 66, 27, 77, "M", 130, 138, 133, 149, 151, 141, 135, 248, 13, 10, 218, 196, 191, 13, 10, 26))
-    Assert.Equal("aGIRMéèàòùìç°", esito.Testo)
+                                          27, 67, 66, 27, 77, "M", 130, 138, 133, 149, 151, 141, 135, 248, 13, 10, 218, 196, 191, 13, 10,
+                                          192, 196, 217, 13, 10, 183, 13, 10, 26))
+    ' Once the box is closed, 183 is a letter again.
+    Assert.Equal("aGIRMéèàòùìç°À", esito.Testo)
     Assert.Equal("10 DejaVuSans 0", esito.Aspetto("a"c))
     Assert.Equal("10 DejaVuSans-Bold 0", esito.Aspetto("G"c))
     Assert.Equal("10 DejaVuSans-Oblique 0", esito.Aspetto("I"c))

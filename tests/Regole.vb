@@ -20,9 +20,9 @@ Public Class Regole
     End If
   End Sub
 
-  ' Narrow: 150 columns are 8.75 in, so A4 portrait; wide: 50 columns are 10 in, so landscape.
+  ' Narrow: 130 columns are 7.6 in, so A4 portrait; wide: 50 columns are 10 in, so landscape.
   <Theory>
-  <InlineData(15, 18, 150, "A4", "7.333008")>
+  <InlineData(15, 18, 130, "A4", "7.333008")>
   <InlineData(14, 20, 50, "297x210mm", "12")>
   Sub ModiDiLarghezza(acceso As Integer, spento As Integer, colonne As Integer, carta As String, corpo As String)
     Dim esito As Esito = Stampa(Contenuto("a", acceso, New String("w"c, colonne), spento, "z", 13, 10, 26))
