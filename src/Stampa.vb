@@ -294,7 +294,7 @@ RifCarta:
 StampaA4_10_12:
           TipoCarta = Printing.PaperKind.A4
           PD1.DefaultPageSettings.Landscape = False
-        ElseIf Int(Altezza) >= 8 And Altezza <= 13.6F And PS <= 66 Then
+        ElseIf Altezza <= 13.6F And PS <= 66 Then
 StampaA4_15:    TipoCarta = Printing.PaperKind.A4
           PD1.DefaultPageSettings.Landscape = True
         Else
