@@ -155,7 +155,7 @@ SelPrinter:
       Dim Pitch As Integer = 10
 
       Dim Altezza, LHeight As Single
-      Dim Espanso, Compresso As Boolean
+      Dim Compresso, Espanso As Boolean
       Dim TipoCarta As Printing.PaperKind
       Dim Lunghezza As Integer = 0
       ' One slot per file byte. Lines mirrors the file exactly and PrintPage walks the same
@@ -176,7 +176,7 @@ SelPrinter:
             Lines(Lunghezza) = MyFile.ReadByte
             Select Case Lines(Lunghezza)
               Case 10
-                Compresso = False
+                Espanso = False
                 Altezza = IIf(LHeight > Altezza, LHeight, Altezza)
                 LHeight = 0
               Case Else
@@ -226,13 +226,13 @@ SelPrinter:
             End Select
 
           Case 18
-            Espanso = False
-          Case 15
-            Espanso = True
-          Case 14
-            Compresso = True
-          Case 20
             Compresso = False
+          Case 15
+            Compresso = True
+          Case 14
+            Espanso = True
+          Case 20
+            Espanso = False
           Case 26 ' Carattere di chiusura forzata del file txt
           Case Else
             ' Adds each printable byte's width in inches to the current line: 1/Pitch normally,
@@ -241,23 +241,23 @@ SelPrinter:
             If Pitch = 15 Then
               LHeight += 1 / Pitch
             Else
-              If Compresso = False And Espanso = False Then
+              If Espanso = False And Compresso = False Then
                 LHeight += 1 / Pitch
-              ElseIf Espanso = True And Compresso = False Then
+              ElseIf Compresso = True And Espanso = False Then
                 Select Case Pitch
                   Case 10
                     LHeight += 0.058343057176196034
                   Case 12
                     LHeight += 0.04861921431349669
                 End Select
-              ElseIf Espanso = True And Compresso = True Then
+              ElseIf Compresso = True And Espanso = True Then
                 Select Case Pitch
                   Case 10
                     LHeight += 0.11668611435239207
                   Case 12
                     LHeight += 0.09723842862699338
                 End Select
-              ElseIf Espanso = False And Compresso = True Then
+              ElseIf Compresso = False And Espanso = True Then
                 LHeight += 1 / (Pitch / 2)
               End If
             End If
@@ -363,8 +363,8 @@ StampaA4_15:    TipoCarta = Printing.PaperKind.A4
     Static dFontSize As Single ' indica l'altezza dei caratteri
     Static Grassetto As Boolean
     Static Corsivo As Boolean
-    Static Espanso As Boolean
     Static Compresso As Boolean
+    Static Espanso As Boolean
     Static Verde As Boolean
     Static Rosso As Boolean
     Static Blu As Boolean
@@ -463,13 +463,13 @@ StampaA4_15:    TipoCarta = Printing.PaperKind.A4
             End Select
 
           Case 18
-            Espanso = False
-          Case 15
-            Espanso = True
-          Case 14
-            Compresso = True
-          Case 20
             Compresso = False
+          Case 15
+            Compresso = True
+          Case 14
+            Espanso = True
+          Case 20
+            Espanso = False
           Case 12
             NewPage = True
 ' Also reached from CR LF and from a full page. A pending break starts a new page if at least two
@@ -493,7 +493,7 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
               Case 10
                 Lines_Index += 1
                 ' Byte 14 mode lasts only to the end of the line, as in Main.
-                Compresso = False
+                Espanso = False
                 py += SpazioRighe
                 GoTo FinPag
 
@@ -502,7 +502,7 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             ' Byte 26 draws nothing; reading continues and only the page-full test runs.
             GoTo Test1
           Case Else
-            If Compresso = False And Espanso = False Then
+            If Espanso = False And Compresso = False Then
               If Cpi = 15 Then
                 dCpi = 15
                 dFontSize = 5
@@ -513,7 +513,7 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             End If
 
             ' Byte 14 halves the pitch (10 to 5, 12 to 6, 15 to 7.5) and enlarges the font.
-            If Espanso = False And Compresso = True Then
+            If Compresso = False And Espanso = True Then
               If Cpi = 15 Then
                 dCpi = 7.5
                 dFontSize = 7
@@ -524,7 +524,7 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
 
             End If
 
-            If Espanso = True And Compresso = False Then
+            If Compresso = True And Espanso = False Then
               If Cpi = 15 Then
                 ' End stops the whole program at once, part-way through the job.
                 MsgBox("15 Cpi compresso - Non possibile!")
@@ -536,7 +536,7 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             End If
             ' The combined mode uses half the byte-15 pitch: 17.14 / 2 = 8.57 and 20.568 / 2 =
             ' 10.284.
-            If Espanso = True And Compresso = True Then
+            If Compresso = True And Espanso = True Then
               If Cpi = 15 Then
                 MsgBox("15 Cpi Compresso+Espanso - Non possibile!")
                 End
