@@ -154,7 +154,7 @@ SelPrinter:
       Dim PS As Integer = 66
       Dim Pitch As Integer = 10
 
-      Dim Altezza, LHeight As Single
+      Dim LarghezzaMassima, LarghezzaRiga As Single
       Dim Compresso, Espanso As Boolean
       Dim TipoCarta As Printing.PaperKind
       Dim Lunghezza As Integer = 0
@@ -168,17 +168,17 @@ SelPrinter:
           Case 12, 13
             ' A CR or FF as the last byte ends the scan here, before reading past the end.
             If Lunghezza = MyFile.Length - 1 Then Exit Do
-            ' Altezza keeps the widest line seen, in inches; it drives the paper choice below.
-            Altezza = IIf(LHeight > Altezza, LHeight, Altezza)
-            LHeight = 0
+            ' LarghezzaMassima keeps the widest line seen, in inches; it drives the paper choice below.
+            LarghezzaMassima = IIf(LarghezzaRiga > LarghezzaMassima, LarghezzaRiga, LarghezzaMassima)
+            LarghezzaRiga = 0
 
             Lunghezza = Lunghezza + 1
             Lines(Lunghezza) = MyFile.ReadByte
             Select Case Lines(Lunghezza)
               Case 10
                 Espanso = False
-                Altezza = IIf(LHeight > Altezza, LHeight, Altezza)
-                LHeight = 0
+                LarghezzaMassima = IIf(LarghezzaRiga > LarghezzaMassima, LarghezzaRiga, LarghezzaMassima)
+                LarghezzaRiga = 0
               Case Else
             End Select
           Case 27
@@ -239,26 +239,26 @@ SelPrinter:
             ' 2/Pitch while byte 14 is active (0.2 in at 10 cpi), and 1/15 at 15 cpi whatever the
             ' modes.
             If Pitch = 15 Then
-              LHeight += 1 / Pitch
+              LarghezzaRiga += 1 / Pitch
             Else
               If Espanso = False And Compresso = False Then
-                LHeight += 1 / Pitch
+                LarghezzaRiga += 1 / Pitch
               ElseIf Compresso = True And Espanso = False Then
                 Select Case Pitch
                   Case 10
-                    LHeight += 0.058343057176196034
+                    LarghezzaRiga += 0.058343057176196034
                   Case 12
-                    LHeight += 0.04861921431349669
+                    LarghezzaRiga += 0.04861921431349669
                 End Select
               ElseIf Compresso = True And Espanso = True Then
                 Select Case Pitch
                   Case 10
-                    LHeight += 0.11668611435239207
+                    LarghezzaRiga += 0.11668611435239207
                   Case 12
-                    LHeight += 0.09723842862699338
+                    LarghezzaRiga += 0.09723842862699338
                 End Select
               ElseIf Compresso = False And Espanso = True Then
-                LHeight += 1 / (Pitch / 2)
+                LarghezzaRiga += 1 / (Pitch / 2)
               End If
             End If
         End Select
@@ -279,7 +279,7 @@ RifCarta:
 
       ' Truncated to hundredths so that a Single sum of many 1/Pitch steps landing just above an
       ' exact limit, e.g. 136 × 0.1 as 13.600001, is not rejected against 13.6.
-      Altezza = Int(Altezza * 100) / 100
+      LarghezzaMassima = Int(LarghezzaMassima * 100) / 100
 
       ' Se la foratura non è quella classica.
       If ForceA3 = True Then
@@ -290,11 +290,11 @@ RifCarta:
         ' scales A4 portrait to 8 in. Landscape takes above 8.0 to 13.6 in, e.g. 132 at 15 cpi =
         ' 8.8 in, 132 at 10 cpi = 13.2 in. Wider lines, or PS above 66, stop with a message unless
         ' -s is given.
-        If Altezza <= 8 And PS <= 66 Then
+        If LarghezzaMassima <= 8 And PS <= 66 Then
 StampaA4_10_12:
           TipoCarta = Printing.PaperKind.A4
           PD1.DefaultPageSettings.Landscape = False
-        ElseIf Altezza <= 13.6F And PS <= 66 Then
+        ElseIf LarghezzaMassima <= 13.6F And PS <= 66 Then
 StampaA4_15:    TipoCarta = Printing.PaperKind.A4
           PD1.DefaultPageSettings.Landscape = True
         Else
