@@ -116,7 +116,7 @@ Module Stampa
       ' -c always shows the dialog; otherwise a remembered or given name skips it.
       If NotDef = True Then
       ElseIf NomeStampante <> "" Then
-        GoTo 10
+        GoTo StampanteScelta
       End If
 
 SelPrinter:
@@ -131,7 +131,7 @@ SelPrinter:
         End If
         .Dispose()
       End With
-10:
+StampanteScelta:
 
       Try
         PD1.DefaultPageSettings.PrinterSettings.PrinterName = NomeStampante
@@ -371,10 +371,10 @@ StampaA4_15:    TipoCarta = Printing.PaperKind.A4
     Static LineeDaNonStampare As Integer
     Static Lines_Index As Integer
     Static fontFace As Font
-    Dim ys As Single
+    Dim px As Single
     Dim py As Single
     Dim StileFont As FontStyle
-    Dim LdS As Boolean
+    Dim Orizzontale As Boolean
     Dim Carattere As Char
 
     Try
@@ -383,7 +383,7 @@ StampaA4_15:    TipoCarta = Printing.PaperKind.A4
       ReDim VettLO(1, 2)
       ReDim VettLV(2, 0)
 
-      LdS = e.PageSettings.Landscape
+      Orizzontale = e.PageSettings.Landscape
       NewPage = False
 
       e.Graphics.PageUnit = GraphicsUnit.Inch
@@ -393,7 +393,7 @@ StampaA4_15:    TipoCarta = Printing.PaperKind.A4
       If Carta = Drawing.Printing.PaperKind.A3 Then
         SpazioRighe = 0.1559
       ElseIf Carta = Drawing.Printing.PaperKind.A4 Then
-        If LdS = False Then
+        If Orizzontale = False Then
           SpazioRighe = 0.1559
         Else
           SpazioRighe = 0.1039
@@ -405,7 +405,7 @@ StampaA4_15:    TipoCarta = Printing.PaperKind.A4
       ' MarginBounds is in hundredths of an inch and PageUnit is inches, hence /100: 38 becomes
       ' 0.38 in.
       py = e.MarginBounds.Top / 100
-      ys = e.MarginBounds.Left / 100
+      px = e.MarginBounds.Left / 100
 
       ' A Static initializer runs once, while Cpi is still 0, so the pitch starts at 10 and then
       ' persists across pages.
@@ -487,7 +487,7 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
           Case 13
             ' A bare CR returns to the left margin on the same row, so the next text overprints;
             ' only CR LF advances a row.
-            ys = e.MarginBounds.Left / 100
+            px = e.MarginBounds.Left / 100
             Dim aa As Integer = Lines(Lines_Index + 1)
             Select Case aa
               Case 10
@@ -500,7 +500,7 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             End Select
           Case 26 ' Carattere di chiusura forzata del file "end of file"
             ' Byte 26 draws nothing; reading continues and only the page-full test runs.
-            GoTo Test1
+            GoTo PaginaPiena
           Case Else
             If Espanso = False And Compresso = False Then
               If Cpi = 15 Then
@@ -553,7 +553,7 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             If Carta = Drawing.Printing.PaperKind.A3 Then
               SpostX = 1 / (dCpi) * (e.MarginBounds.Width / 100) / 16.5
             ElseIf Carta = Drawing.Printing.PaperKind.A4 Then
-              If LdS = False Then
+              If Orizzontale = False Then
                 SpostX = 1 / (dCpi) * (e.MarginBounds.Width / 100) / 8
               Else
                 SpostX = 1 / (dCpi) * (e.MarginBounds.Width / 100) / 13.8
@@ -572,108 +572,108 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             Select Case Lines(Lines_Index)
 
               ' Bytes 179 to 218 open or close ruled lines instead of printing. A horizontal start
-              ' records the cell's left edge (ys) and a vertical one its right edge (ys + SpostX);
+              ' records the cell's left edge (px) and a vertical one its right edge (px + SpostX);
               ' the helpers then draw through the cell centres.
               Case 179
               Case 180
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 181
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 182
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 183
                 ' 183 and 212 count as line pieces only while a line is open; otherwise they print
                 ' as letters.
                 If InGrafica() = True Then
-                  FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
-                  IniziaLineaVert(ys + SpostX, py, Stile.Spessa)
+                  FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                  IniziaLineaVert(px + SpostX, py, Stile.Spessa)
                 Else
                   Carattere = "À"
                 End If
               Case 184
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
-                IniziaLineaVert(ys + SpostX, py, Stile.Sottile)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                IniziaLineaVert(px + SpostX, py, Stile.Sottile)
               Case 185
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 186 ' Nothing
               Case 187
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
-                IniziaLineaVert(ys + SpostX, py, Stile.Spessa)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                IniziaLineaVert(px + SpostX, py, Stile.Spessa)
               Case 188
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 189
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 190
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 191
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
-                IniziaLineaVert(ys + SpostX, py, Stile.Sottile)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                IniziaLineaVert(px + SpostX, py, Stile.Sottile)
               Case 192
-                IniziaLineaOrizz(ys, py, Stile.Sottile)
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                IniziaLineaOrizz(px, py, Stile.Sottile)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 193
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 194
-                IniziaLineaVert(ys + SpostX, py, Stile.Sottile)
+                IniziaLineaVert(px + SpostX, py, Stile.Sottile)
               Case 195
-                IniziaLineaOrizz(ys, py, Stile.Sottile)
+                IniziaLineaOrizz(px, py, Stile.Sottile)
               Case 196 ' Nothing
               Case 197 ' Nothing
               Case 198
-                IniziaLineaOrizz(ys, py, Stile.Spessa)
+                IniziaLineaOrizz(px, py, Stile.Spessa)
               Case 199
-                IniziaLineaOrizz(ys, py, Stile.Sottile)
+                IniziaLineaOrizz(px, py, Stile.Sottile)
               Case 200
-                IniziaLineaOrizz(ys, py, Stile.Spessa)
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                IniziaLineaOrizz(px, py, Stile.Spessa)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 201
-                IniziaLineaOrizz(ys, py, Stile.Spessa)
-                IniziaLineaVert(ys + SpostX, py, Stile.Spessa)
+                IniziaLineaOrizz(px, py, Stile.Spessa)
+                IniziaLineaVert(px + SpostX, py, Stile.Spessa)
               Case 202
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 203
-                IniziaLineaVert(ys + SpostX, py, Stile.Spessa)
+                IniziaLineaVert(px + SpostX, py, Stile.Spessa)
               Case 204
-                IniziaLineaOrizz(ys, py, Stile.Spessa)
+                IniziaLineaOrizz(px, py, Stile.Spessa)
               Case 205 ' Nothing
               Case 206 ' Nothing
               Case 207
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 208
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 209
-                IniziaLineaVert(ys + SpostX, py, Stile.Sottile)
+                IniziaLineaVert(px + SpostX, py, Stile.Sottile)
               Case 210
-                IniziaLineaVert(ys + SpostX, py, Stile.Spessa)
+                IniziaLineaVert(px + SpostX, py, Stile.Spessa)
               Case 211
-                IniziaLineaOrizz(ys, py, Stile.Sottile)
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                IniziaLineaOrizz(px, py, Stile.Sottile)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
 
               Case 212
 
                 If InGrafica() = True Then
-                  IniziaLineaOrizz(ys, py, Stile.Spessa)
-                  FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                  IniziaLineaOrizz(px, py, Stile.Spessa)
+                  FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
                 Else
                   Carattere = "È"
                 End If
               Case 213
-                IniziaLineaOrizz(ys, py, Stile.Spessa)
-                IniziaLineaVert(ys + SpostX, py, Stile.Sottile)
+                IniziaLineaOrizz(px, py, Stile.Spessa)
+                IniziaLineaVert(px + SpostX, py, Stile.Sottile)
               Case 214
-                IniziaLineaOrizz(ys, py, Stile.Sottile)
-                IniziaLineaVert(ys + SpostX, py, Stile.Spessa)
+                IniziaLineaOrizz(px, py, Stile.Sottile)
+                IniziaLineaVert(px + SpostX, py, Stile.Spessa)
               Case 215 ' Nothing
               Case 216 ' Nothing
               Case 217
-                FineLineaOrizz(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
-                FineLineaVert(ys + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaOrizz(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
+                FineLineaVert(px + SpostX, py, e.Graphics, SpostX, SpazioRighe)
               Case 218
-                IniziaLineaOrizz(ys, py, Stile.Sottile)
-                IniziaLineaVert(ys + SpostX, py, Stile.Sottile)
+                IniziaLineaOrizz(px, py, Stile.Sottile)
+                IniziaLineaVert(px + SpostX, py, Stile.Sottile)
               Case 130 ' é
                 Carattere = "é"
               Case 138 ' è
@@ -712,19 +712,19 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             If Carattere = Nothing Then
             ElseIf Verde = True Then
               ' Centres the glyph in its cell and in the row.
-              e.Graphics.DrawString(Carattere, fontFace, BrshG, ys + SpostX / 2 - e.Graphics.MeasureString(Carattere, fontFace).Width / 2, py + SpazioRighe / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Height / 2)
+              e.Graphics.DrawString(Carattere, fontFace, BrshG, px + SpostX / 2 - e.Graphics.MeasureString(Carattere, fontFace).Width / 2, py + SpazioRighe / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Height / 2)
             ElseIf Blu = True Then
-              e.Graphics.DrawString(Carattere, fontFace, BrshB, ys + SpostX / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
+              e.Graphics.DrawString(Carattere, fontFace, BrshB, px + SpostX / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
             ElseIf Rosso = True Then
-              e.Graphics.DrawString(Carattere, fontFace, BrshR, ys + SpostX / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
+              e.Graphics.DrawString(Carattere, fontFace, BrshR, px + SpostX / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
             Else
-              e.Graphics.DrawString(Carattere, fontFace, BrshN, ys + SpostX / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
+              e.Graphics.DrawString(Carattere, fontFace, BrshN, px + SpostX / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
             End If
-            ys += SpostX
+            px += SpostX
         End Select
 ' The page is full when the next row's bottom passes the page height less the bottom margin,
 ' measured with Margins rather than MarginBounds.
-Test1:  If py + SpazioRighe >= (e.PageBounds.Height / 100 - Margins / 100) Then
+PaginaPiena: If py + SpazioRighe >= (e.PageBounds.Height / 100 - Margins / 100) Then
           NewPage = True
           GoTo FinPag
         End If
@@ -759,7 +759,7 @@ Test1:  If py + SpazioRighe >= (e.PageBounds.Height / 100 - Margins / 100) Then
     VettLO(0, 1) = y
     VettLO(0, 2) = penna
   End Sub
-  Private Sub FineLineaOrizz(ByVal x As Single, ByVal y As Single, ByVal e As System.Drawing.Graphics, ByVal spostX As Single, ByVal spaziotrarighe As Single)
+  Private Sub FineLineaOrizz(ByVal x As Single, ByVal y As Single, ByVal g As System.Drawing.Graphics, ByVal spostX As Single, ByVal spaziotrarighe As Single)
     ' A zero x marks no open start, since ReDim fills with 0.
     If VettLO(0, 0) = 0 Or x = 0 Then Exit Sub
 
@@ -768,7 +768,7 @@ Test1:  If py + SpazioRighe >= (e.PageBounds.Height / 100 - Margins / 100) Then
 
     ' Runs from the centre of the start cell to the centre of the end cell, at the row's
     ' mid-height. The pen field holds Stile as a Single: 0 is thin, anything else thick.
-    e.DrawLine(IIf(VettLO(0, 2) = 0, PennSmall, PennLarge), VettLO(0, 0) + spostX / 2, VettLO(0, 1) + spaziotrarighe / 2, x - spostX / 2, y + spaziotrarighe / 2)
+    g.DrawLine(IIf(VettLO(0, 2) = 0, PennSmall, PennLarge), VettLO(0, 0) + spostX / 2, VettLO(0, 1) + spaziotrarighe / 2, x - spostX / 2, y + spaziotrarighe / 2)
 
     ' Azzera il contenuto della variabile
     ReDim VettLO(1, 2)
@@ -798,7 +798,7 @@ Test1:  If py + SpazioRighe >= (e.PageBounds.Height / 100 - Margins / 100) Then
     VettLV(2, UBound + 1) = penna
   End Sub
 
-  Private Sub FineLineaVert(ByVal x As Single, ByVal y As Single, ByVal e As System.Drawing.Graphics, ByVal spostX As Single, ByVal spaziotrarighe As Single)
+  Private Sub FineLineaVert(ByVal x As Single, ByVal y As Single, ByVal g As System.Drawing.Graphics, ByVal spostX As Single, ByVal spaziotrarighe As Single)
     ' An x or y of 0 means no position, so nothing is closed.
     If x = 0 Then Exit Sub
     If y = 0 Then Exit Sub
@@ -814,7 +814,7 @@ Test1:  If py + SpazioRighe >= (e.PageBounds.Height / 100 - Margins / 100) Then
 
         ' Both x values are right cell edges, so subtracting spostX/2 puts the line at the cell
         ' centre.
-        e.DrawLine(IIf(VettLV(2, n) = 0, PennSmall, PennLarge), VettLV(0, n) - spostX / 2, VettLV(1, n) + spaziotrarighe / 2, x - spostX / 2, y + spaziotrarighe / 2)
+        g.DrawLine(IIf(VettLV(2, n) = 0, PennSmall, PennLarge), VettLV(0, n) - spostX / 2, VettLV(1, n) + spaziotrarighe / 2, x - spostX / 2, y + spaziotrarighe / 2)
 
         VettLV(0, n) = 0
         VettLV(1, n) = 0
