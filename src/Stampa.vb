@@ -488,8 +488,7 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             ' A bare CR returns to the left margin on the same row, so the next text overprints;
             ' only CR LF advances a row.
             px = e.MarginBounds.Left / 100
-            Dim aa As Integer = Lines(Lines_Index + 1)
-            Select Case aa
+            Select Case Lines(Lines_Index + 1)
               Case 10
                 Lines_Index += 1
                 ' Byte 14 mode lasts only to the end of the line, as in Main.
@@ -551,16 +550,16 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             ' A4 portrait with margins of 38, the width is 8.27 - 0.76 = 7.51 in, so at 10 cpi a
             ' cell is 0.1 × 7.51 / 8 ≈ 0.094 in and 80 columns span the full 7.51 in.
             If Carta = Drawing.Printing.PaperKind.A3 Then
-              SpostX = 1 / (dCpi) * (e.MarginBounds.Width / 100) / 16.5
+              SpostX = 1 / dCpi * (e.MarginBounds.Width / 100) / 16.5
             ElseIf Carta = Drawing.Printing.PaperKind.A4 Then
               If Orizzontale = False Then
-                SpostX = 1 / (dCpi) * (e.MarginBounds.Width / 100) / 8
+                SpostX = 1 / dCpi * (e.MarginBounds.Width / 100) / 8
               Else
-                SpostX = 1 / (dCpi) * (e.MarginBounds.Width / 100) / 13.8
+                SpostX = 1 / dCpi * (e.MarginBounds.Width / 100) / 13.8
               End If
             End If
 
-            StileFont = 0
+            StileFont = FontStyle.Regular
             If Grassetto = True Then StileFont = FontStyle.Bold
             If Corsivo = True Then StileFont = StileFont Or FontStyle.Italic
 
@@ -712,13 +711,13 @@ FinPag:     If NewPage = True And Lines_Index < Lines.Length - 2 Then
             If Carattere = Nothing Then
             ElseIf Verde = True Then
               ' Centres the glyph in its cell and in the row.
-              e.Graphics.DrawString(Carattere, fontFace, BrshG, px + SpostX / 2 - e.Graphics.MeasureString(Carattere, fontFace).Width / 2, py + SpazioRighe / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Height / 2)
+              e.Graphics.DrawString(Carattere, fontFace, BrshG, px + SpostX / 2 - e.Graphics.MeasureString(Carattere, fontFace).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
             ElseIf Blu = True Then
-              e.Graphics.DrawString(Carattere, fontFace, BrshB, px + SpostX / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
+              e.Graphics.DrawString(Carattere, fontFace, BrshB, px + SpostX / 2 - e.Graphics.MeasureString(Carattere, fontFace).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
             ElseIf Rosso = True Then
-              e.Graphics.DrawString(Carattere, fontFace, BrshR, px + SpostX / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
+              e.Graphics.DrawString(Carattere, fontFace, BrshR, px + SpostX / 2 - e.Graphics.MeasureString(Carattere, fontFace).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
             Else
-              e.Graphics.DrawString(Carattere, fontFace, BrshN, px + SpostX / 2 - (e.Graphics.MeasureString(Carattere, fontFace)).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
+              e.Graphics.DrawString(Carattere, fontFace, BrshN, px + SpostX / 2 - e.Graphics.MeasureString(Carattere, fontFace).Width / 2, py + SpazioRighe / 2 - e.Graphics.MeasureString(Carattere, fontFace).Height / 2)
             End If
             px += SpostX
         End Select
@@ -767,8 +766,8 @@ PaginaPiena: If py + SpazioRighe >= (e.PageBounds.Height / 100 - Margins / 100) 
     If VettLO(0, 1) <> y Then Exit Sub
 
     ' Runs from the centre of the start cell to the centre of the end cell, at the row's
-    ' mid-height. The pen field holds Stile as a Single: 0 is thin, anything else thick.
-    g.DrawLine(IIf(VettLO(0, 2) = 0, PennSmall, PennLarge), VettLO(0, 0) + spostX / 2, VettLO(0, 1) + spaziotrarighe / 2, x - spostX / 2, y + spaziotrarighe / 2)
+    ' mid-height. The pen field holds Stile as a Single: Sottile is thin, anything else thick.
+    g.DrawLine(IIf(VettLO(0, 2) = Stile.Sottile, PennSmall, PennLarge), VettLO(0, 0) + spostX / 2, VettLO(0, 1) + spaziotrarighe / 2, x - spostX / 2, y + spaziotrarighe / 2)
 
     ' Azzera il contenuto della variabile
     ReDim VettLO(1, 2)
@@ -814,7 +813,7 @@ PaginaPiena: If py + SpazioRighe >= (e.PageBounds.Height / 100 - Margins / 100) 
 
         ' Both x values are right cell edges, so subtracting spostX/2 puts the line at the cell
         ' centre.
-        g.DrawLine(IIf(VettLV(2, n) = 0, PennSmall, PennLarge), VettLV(0, n) - spostX / 2, VettLV(1, n) + spaziotrarighe / 2, x - spostX / 2, y + spaziotrarighe / 2)
+        g.DrawLine(IIf(VettLV(2, n) = Stile.Sottile, PennSmall, PennLarge), VettLV(0, n) - spostX / 2, VettLV(1, n) + spaziotrarighe / 2, x - spostX / 2, y + spaziotrarighe / 2)
 
         VettLV(0, n) = 0
         VettLV(1, n) = 0
