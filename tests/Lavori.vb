@@ -1,10 +1,10 @@
-''' <summary>One test for each job of JOBS.md, numbered as there.</summary>
+''' <summary>One test for each thing the program does.</summary>
 Public Class Lavori
   ' A box of box-drawing bytes under one row of text.
   ReadOnly Riquadro As Byte() = Contenuto("Testo", 13, 10, 218, 196, 196, 191, 13, 10, 192, 196, 196, 217, 13, 10, 26)
 
   <Fact>
-  Sub L01_StampaUnFile()
+  Sub StampaUnFile()
     Dim righe As New List(Of Object), attesa As String = ""
     For n As Integer = 1 To 80
       righe.AddRange({"R" & n, 13, 10})
@@ -20,7 +20,7 @@ Public Class Lavori
   End Sub
 
   <Fact>
-  Sub L02_StampanteRicordata()
+  Sub StampanteRicordata()
     SaveSetting("RendaliaPrn", "Configurazione", "Nome Stampante", "Stampante")
     Assert.NotNull(Attendi(Avvia(Riquadro, ConFile)).PostScript)
 
@@ -41,13 +41,13 @@ Public Class Lavori
   End Sub
 
   <Fact>
-  Sub L03_ForzaLaScelta()
+  Sub ForzaLaScelta()
     SaveSetting("RendaliaPrn", "Configurazione", "Nome Stampante", "Altra")
     SceltaConOK("-c", Stampante, ConFile)
   End Sub
 
   <Fact>
-  Sub L04_StampanteNonValida()
+  Sub StampanteNonValida()
     Dim esito As Esito = Attendi(Avvia(Riquadro, "-p:'NoSuchPrinter'", ConFile), "Cancel")
     Assert.Equal({"La stampante selezionata non e' valida." & vbLf & "Selezionarne un altra."}, esito.Messaggi)
     Assert.Equal(1, esito.Premuti)
@@ -55,7 +55,7 @@ Public Class Lavori
   End Sub
 
   <Fact>
-  Sub L05_Anteprima()
+  Sub Anteprima()
     Dim esito As Esito = Attendi(Avvia(Riquadro, Stampante, ConFile, "-a"), "Close")
     Assert.Equal(1, esito.Premuti)
     Assert.Null(esito.PostScript)
@@ -63,7 +63,7 @@ Public Class Lavori
   End Sub
 
   <Fact>
-  Sub L06_EliminaIlFile()
+  Sub EliminaIlFile()
     Assert.NotNull(Stampa(Riquadro, "-d").PostScript)
     Assert.False(File.Exists(Spool))
 
@@ -72,7 +72,7 @@ Public Class Lavori
   End Sub
 
   <Fact>
-  Sub L07_Margini()
+  Sub Margini()
     ' One inch is 72 points; the box's first line starts half a cell inside the margin, on the
     ' second row (11.2 points a row).
     Dim linea As Single() = Stampa(Riquadro, "-m:'100'").PrimaLinea
@@ -81,14 +81,14 @@ Public Class Lavori
   End Sub
 
   <Fact>
-  Sub L08_SceltaDellaCarta()
+  Sub SceltaDellaCarta()
     ' 132 columns at 10 cpi are 13.2 in wide; at 15 cpi 8.8 in, still wider than A4 portrait.
     Assert.Equal({"297x210mm"}, Stampa(Contenuto(New String("x"c, 132), 13, 10, 26)).Pagine)
     Assert.Equal({"297x210mm"}, Stampa(Contenuto(27, 103, New String("x"c, 132), 13, 10, 26)).Pagine)
   End Sub
 
   <Fact>
-  Sub L09_ForzaA3()
+  Sub ForzaA3()
     ' Mono names no printer paper A3 (HOST.md), so -s ends in the program's own message.
     ' A3 takes rows wider than 13.6 in.
     Dim esito As Esito = Stampa(Contenuto(New String("x"c, 140), 13, 10, "a", 13, 10, "b", 13, 10, 26), "-s")
@@ -97,7 +97,7 @@ Public Class Lavori
   End Sub
 
   <Fact>
-  Sub L10_CaratteriDiControllo()
+  Sub CaratteriDiControllo()
     Dim esito As Esito = Stampa(Contenuto("a", 27, 71, "G", 27, 72, 27, 52, "I", 27, 53, 27, 101, 3, "R", 27, 101, 4,
                                           27, 67, 66, 27, 77, "M", 130, 138, 133, 149, 151, 141, 135, 248, 13, 10, 218, 196, 191, 13, 10,
                                           192, 196, 217, 13, 10, 183, 13, 10, 26))
@@ -113,7 +113,7 @@ Public Class Lavori
   End Sub
 
   <Fact>
-  Sub L11_Sintassi()
+  Sub Sintassi()
     Dim esito As Esito = Attendi(Avvia(Nothing, Stampante))
     Assert.StartsWith("Inserire il percorso del file da stampare" & vbLf & vbLf & "Sintassi :", esito.Messaggi.Single)
     Assert.Contains("-m:'00' Imposta la dimensione dei margini (default: 38)", esito.Messaggi.Single)

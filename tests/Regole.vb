@@ -1,4 +1,4 @@
-''' <summary>The rules that the jobs rest on, each through the program itself.</summary>
+''' <summary>The rules that printing rests on, each through the program itself.</summary>
 Public Class Regole
   ReadOnly Riga As Byte() = Contenuto("Riga", 13, 10, 26)
 
