@@ -89,7 +89,7 @@ Public Class Lavori
 
   <Fact>
   Sub ForzaA3()
-    ' Mono names no printer paper A3 (HOST.md), so -s ends in the program's own message.
+    ' Mono names no printer paper A3 (see README), so -s ends in the program's own message.
     ' A3 takes rows wider than 13.6 in.
     Dim esito As Esito = Stampa(Contenuto(New String("x"c, 140), 13, 10, "a", 13, 10, "b", 13, 10, 26), "-s")
     Assert.StartsWith("Questa Stampante non supporta il formato A3", esito.Messaggi.Single)
